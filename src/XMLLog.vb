@@ -34,7 +34,7 @@ Public Class XMLLog
     ''' maxFilesToKeep takes effect only on the first call, which creates the instance; later calls
     ''' return that instance and ignore the argument.
     ''' </summary>
-    Public Shared ReadOnly Property Instance(ByVal maxFilesToKeep As Integer) As XMLLog
+    Public Shared ReadOnly Property Instance(Optional ByVal maxFilesToKeep As Integer = defaultMaxFiles) As XMLLog
         Get
             If IsNothing(mXMLLog) Then
                 mXMLLog = New XMLLog(maxFilesToKeep)
