@@ -13,8 +13,8 @@ Namespace Microsoft.Office.Interop.Access.Dao
         End Function
 
         ''' <summary>
-        ''' Writes every database that this engine opened to its file, so the rows already updated
-        ''' stay there even when Close was never reached.
+        ''' Closes every database that this engine opened, so the rows already updated stay in the
+        ''' file even when the caller's Close was never reached.
         ''' </summary>
         Public Sub FreeLocks()
             For Each db As Database In _opened
@@ -26,6 +26,7 @@ Namespace Microsoft.Office.Interop.Access.Dao
     Public Class Database
         Private ReadOnly _path As String
         Private ReadOnly _data As DataSet
+        Private _closed As Boolean
 
         Friend Sub New(ByVal path As String)
             _path = path
@@ -36,8 +37,13 @@ Namespace Microsoft.Office.Interop.Access.Dao
             Return New Recordset(StandInDatabase.Table(_data, tableName))
         End Function
 
+        ''' <summary>
+        ''' Writes the file; a database already closed is not written again.
+        ''' </summary>
         Public Sub Close()
+            If _closed Then Return
             StandInDatabase.Save(_data, _path)
+            _closed = True
         End Sub
     End Class
 
