@@ -44,6 +44,13 @@ Module Module1
             ' o.GetType.
             Return CType(o, ClientRefRecord).FirstName.ToLower() = Me.FirstName.ToLower() AndAlso CType(o, ClientRefRecord).LastName.ToLower() = Me.LastName.ToLower() AndAlso CType(o, ClientRefRecord).DOB = Me.DOB AndAlso CType(o, ClientRefRecord).GenderRPK = Me.GenderRPK AndAlso CType(o, ClientRefRecord).URNSuffix.ToLower() = Me.URNSuffix.ToLower()
         End Function
+
+        ''' <summary>
+        ''' Built from the same fields as Equals, with the same case rules, so equal keys hash alike.
+        ''' </summary>
+        Public Overrides Function GetHashCode() As Integer
+            Return (FirstName.ToLower() & "|" & LastName.ToLower() & "|" & DOB & "|" & GenderRPK & "|" & URNSuffix.ToLower()).GetHashCode()
+        End Function
     End Structure
 
     ''' <summary>
@@ -231,9 +238,10 @@ Module Module1
         ' Each call opens its own DAO engine and database on the copied .mdb, and nothing is
         ' shared between files.
         Dim mdbEngine As New DAO.DBEngine
+        Dim mdbDB As DAO.Database = Nothing
+        Dim recordSets As New Dictionary(Of String, DAO.Recordset)
         Try
-            Dim mdbDB As DAO.Database = mdbEngine.OpenDatabase(mdbOutputPath)
-            Dim recordSets As New Dictionary(Of String, DAO.Recordset)
+            mdbDB = mdbEngine.OpenDatabase(mdbOutputPath)
 
             Using csvReader As New CwCsvReader(clientCsvPath, ",")
                 Do While csvReader.ReadRow()
@@ -274,20 +282,19 @@ Module Module1
                 Loop
 
                 csvReader.Finish()
-
-                For Each k As String In recordSets.Keys
-                    recordSets(k).Close()
-                Next
-
-                mdbDB.Close()
             End Using
         Catch ex As Exception
             ' Reported and not rethrown, so the caller receives whatever clients were added before
             ' the failure. This includes an empty map when exp_client.csv is missing.
             reportError("Error processing record in export table: " & tableName & " Error Details: " & ex.Message)
         Finally
-            ' Runs even after a failure, so locks held by this engine are released before the next
-            ' file opens the same database.
+            ' Runs even after a failure, so the recordsets and the database are closed and locks
+            ' held by this engine are released before the next file opens the same database.
+            For Each k As String In recordSets.Keys
+                recordSets(k).Close()
+            Next
+
+            If mdbDB IsNot Nothing Then mdbDB.Close()
             mdbEngine.FreeLocks()
         End Try
 
@@ -307,10 +314,11 @@ Module Module1
         Dim recCount As Integer = 1
 
         Dim mdbEngine As New DAO.DBEngine
+        Dim mdbDB As DAO.Database = Nothing
+        Dim recordSets As New Dictionary(Of String, DAO.Recordset)
 
         Try
-            Dim mdbDB As DAO.Database = mdbEngine.OpenDatabase(mdbOutputPath)
-            Dim recordSets As New Dictionary(Of String, DAO.Recordset)
+            mdbDB = mdbEngine.OpenDatabase(mdbOutputPath)
 
             Using csvReader As New CwCsvReader(csvFilePath, ",")
 
@@ -356,7 +364,7 @@ Module Module1
                             reportError("Last attempted field: " & lastFieldAttempted & " Value Length: " & lastValueLength)
                             ' A failed row ends this file. Exit Do leaves the read loop, so the
                             ' remaining rows of the file are not imported. The recordsets are
-                            ' still closed below, and CsvToMdb goes on to the next file.
+                            ' still closed in Finally, and CsvToMdb goes on to the next file.
                             Exit Do
                         End Try
                         recCount += 1
@@ -364,12 +372,6 @@ Module Module1
                 Loop
 
                 csvReader.Finish()
-
-                For Each k As String In recordSets.Keys
-                    recordSets(k).Close()
-                Next
-
-                mdbDB.Close()
             End Using
 
             writeMessage("Passed processCSV")
@@ -379,6 +381,12 @@ Module Module1
             ' imported.
             reportError("Error processing record in export table: " & tableName & " Error Details: " & ex.Message)
         Finally
+            ' Closed here so that a failure also releases the database and its lock file.
+            For Each k As String In recordSets.Keys
+                recordSets(k).Close()
+            Next
+
+            If mdbDB IsNot Nothing Then mdbDB.Close()
             mdbEngine.FreeLocks()
         End Try
 
@@ -454,12 +462,13 @@ Module Module1
     End Function
 
     ''' <summary>
-    ''' True for exp_ tables other than client, attachments and provider, and false for mtd_ tables.
-    ''' Every table this returns True for must have the identity columns in its CSV.
+    ''' True for exp_ tables other than client, attachments, provider, receipt and the client-provider
+    ''' map, and false for mtd_ tables. Every table this returns True for must have the identity
+    ''' columns in its CSV; the export writes none for the five tables left out.
     ''' </summary>
     Public Function TableRefersToClientRecord(ByVal tableName As String) As Boolean
         Dim table As String = tableName.ToLower
-        Return table.StartsWith("exp_") AndAlso table <> "exp_client" AndAlso table <> "exp_attachments" AndAlso table <> "exp_provider"
+        Return table.StartsWith("exp_") AndAlso table <> "exp_client" AndAlso table <> "exp_attachments" AndAlso table <> "exp_provider" AndAlso table <> "exp_receipt" AndAlso table <> "exp_map_client_provider"
     End Function
 
     Public Function TranslateClientCsvData(ByVal reader As CwCsvReader) As Dictionary(Of String, String)
@@ -730,9 +739,8 @@ Module Module1
                 translatedVals.Add("imm_lot_number", reader.GetField("imm_lot_number"))
             Case "exp_insurance_assessment"
                 translatedVals.Add("ins_as_pk", reader.GetField("ins_as_pk"))
-                ' The primary insurance code is taken from the first coded slot, which is the
-                ' first flag code written on export. It is not necessarily the primary code read
-                ' from the source database.
+                ' The primary insurance code is taken from the first coded slot, where the export
+                ' writes the primary code read from the source database.
                 translatedVals.Add("ins_as_primary_insurance_code", reader.GetField("ins_as_cs_1_def_code"))
 
 
@@ -1040,6 +1048,7 @@ Module Module1
         clientCmd.Parameters.AddWithValue("@cln_pk", clientFK)
         Dim clientReader As OleDbDataReader = clientCmd.ExecuteReader()
         If Not clientReader.Read Then
+            clientReader.Close()
             Return Nothing
         Else
             Dim retval As New Dictionary(Of String, String)
@@ -1745,16 +1754,17 @@ Module Module1
                     csvData.Add("ins_as_pk", mdbReader("ins_as_pk").ToString)
                     Dim insuranceCodeList As List(Of String) = GetInsuranceCodes(mdbReader)
 
-                    ' The primary code joins the flag codes only when it is not already among
-                    ' them, so each code appears once. A Null primary code becomes "" and fills a
-                    ' slot as an empty value.
-                    If Not insuranceCodeList.Contains(mdbReader("ins_as_primary_insurance_code").ToString) Then
-                        insuranceCodeList.Add(mdbReader("ins_as_primary_insurance_code").ToString)
+                    ' The primary code is moved or added to the front of the flag codes, so each
+                    ' code appears once and the import finds the primary code in the first slot. A
+                    ' Null primary code becomes "" and is not added.
+                    If mdbReader("ins_as_primary_insurance_code").ToString <> "" Then
+                        insuranceCodeList.Remove(mdbReader("ins_as_primary_insurance_code").ToString)
+                        insuranceCodeList.Insert(0, mdbReader("ins_as_primary_insurance_code").ToString)
                     End If
 
                     ' The export always writes 13 pairs of ins_as_cs_N (blank) and
                     ' ins_as_cs_N_def_code. For example, private and medicare flags with primary
-                    ' code 3 give cs_1=1, cs_2=2, cs_3=3 and cs_4 to cs_13 empty. Codes past the
+                    ' code 3 give cs_1=3, cs_2=1, cs_3=2 and cs_4 to cs_13 empty. Codes past the
                     ' thirteenth are not written.
                     For i As Integer = 1 To 13
                         csvData.Add("ins_as_cs_" & i.ToString, "")
@@ -2058,9 +2068,9 @@ Module Module1
     End Function
 
     Public Sub WriteCsvRow(ByVal mdbReader As OleDbDataReader, ByVal tableName As String, ByVal csvOutputPath As String, ByVal mdbConn As OleDbConnection, ByVal matchIDField As String)
-        ' Any failure while translating or writing a row is caught below and dropped with no
-        ' message, so the row is simply missing from the CSV. This includes a missing column, a
-        ' CBool on Null, or a lookup on a dependant that is not found.
+        ' Any failure while translating or writing a row is caught below and reported, and the row
+        ' is missing from the CSV. This includes a missing column, a CBool on Null, or a lookup on
+        ' a dependant that is not found.
         Try
             Dim csvData As Dictionary(Of String, String) = TranslateMDBData(tableName, mdbReader, mdbConn, matchIDField)
             If IsNothing(csvData) Then
@@ -2089,6 +2099,7 @@ Module Module1
                 w.Dispose()
             End Using
         Catch ex As Exception
+            reportError("Error writing record in export table: " & tableName & " Error Details: " & ex.Message)
         End Try
     End Sub
 

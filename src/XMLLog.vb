@@ -133,7 +133,7 @@ Public Class XMLLog
             If EM.Token <> "" Then
                 ' The text is type, message, time and token on separate lines, the same layout
                 ' that ReadEventLogByToken returns for a match found in the file.
-                newEvent(EM.Token) = EM.EventType & vbNewLine & EM.Message & vbNewLine & EM.TimeStamp & vbNewLine & EM.Token
+                newEvent(EM.Token) = EM.EventType.ToString & vbNewLine & EM.Message & vbNewLine & EM.TimeStamp & vbNewLine & EM.Token
                 mEventQueue.Enqueue(newEvent)
             End If
         End SyncLock
@@ -143,22 +143,25 @@ Public Class XMLLog
 
     ''' <summary>
     ''' The in-memory recent events are searched first with an exact token match, then today's file
-    ''' with a case-insensitive match. Returns "" when nothing is found or when a read is already in
-    ''' progress.
+    ''' with a case-insensitive match. Returns "" when nothing is found. Lookups and writes hold the
+    ''' message queue's lock, so they run one at a time.
     ''' </summary>
     Public Function ReadEventLogByToken(ByVal token As String) As String
         Try
+            SyncLock mMessageQueue.SyncRoot
             If Not mIsOpen Then
                 ' Flushing first ensures queued messages are in the file before it is read.
                 Flush()
                 ' While this is True, WriteQueToLog leaves messages queued, so the timer does not
                 ' write to the file during the read.
                 mIsOpen = True
+                SyncLock mEventQueue.SyncRoot
                 For Each item As Generic.Dictionary(Of String, String) In EventQueue
                     If item.ContainsKey(token) Then
                         Return item(token)
                     End If
                 Next
+                End SyncLock
 
                 Dim fileName As String = PrepareDirectoryAndGetFileName()
                 Dim sb As New Text.StringBuilder
@@ -219,6 +222,7 @@ Public Class XMLLog
                     End If
                 Next
             End If
+            End SyncLock
             Return ""
         Catch ex As Exception
             Throw ex
@@ -242,9 +246,9 @@ Public Class XMLLog
                                 Dim EM As EventMessage = mMessageQueue.Dequeue ' get item from queue
                                 FileStream.Write("<event>" & vbNewLine)
                                 FileStream.Write("<event_type>" & EM.EventType.ToString & "</event_type>" & vbNewLine)
-                                FileStream.Write("<event_message>" & EM.Message & "</event_message>" & vbNewLine)
+                                FileStream.Write("<event_message>" & Security.SecurityElement.Escape(EM.Message) & "</event_message>" & vbNewLine)
                                 FileStream.Write("<event_time>" & EM.TimeStamp.ToString & "</event_time>" & vbNewLine)
-                                FileStream.Write("<event_token>" & EM.Token.ToString & "</event_token>" & vbNewLine)
+                                FileStream.Write("<event_token>" & Security.SecurityElement.Escape(EM.Token.ToString) & "</event_token>" & vbNewLine)
                                 FileStream.Write("</event>" & vbNewLine)
                             Loop Until mMessageQueue.Count = 0
 

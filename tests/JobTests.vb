@@ -83,9 +83,9 @@ Public Class JobTests
         Dim log As String = File.ReadAllText(Path.Combine(AppContext.BaseDirectory, $"PDIMdbToCsvConverter_events_{Today.Month}_{Today.Day}.txt"))
         Assert.Contains("<event_message>inputPath: " & zip & "</event_message>", log)
         Dim token As String = "Token-" & Guid.NewGuid().ToString()
-        XMLLog.Instance.QueueMessage("tokened event", EventLogEntryType.Warning, token)
+        XMLLog.Instance.QueueMessage("tokened event in <C:\A & B>", EventLogEntryType.Warning, token)
         ' Another case misses the recent events in memory, so the token is found in the file.
-        Assert.Contains("tokened event", XMLLog.Instance.ReadEventLogByToken(token.ToLower()))
+        Assert.Contains("tokened event in <C:\A & B>", XMLLog.Instance.ReadEventLogByToken(token.ToLower()))
     End Sub
 
     <Fact>
@@ -96,6 +96,7 @@ Public Class JobTests
             {"exp_insurance_assessment", Identity & "ins_as_pk ins_as_cs_1_def_code ins_as_cs_2_def_code ins_as_cs_3_def_code ins_as_other_insurance ins_as_date ins_as_delete ins_as_full_lis ins_as_high_risk_pool", AnnRef & "ins_as_pk=i1|ins_as_cs_1_def_code=2|ins_as_cs_2_def_code=7"},
             {"exp_relations", Identity & "rlt_pk rlt_dependant_cln_fk rlt_dependant_first_name rlt_dependant_last_name rlt_dependant_dob rlt_dependant_gender_cs_def_code rlt_dependant_urn_suffix rlt_relation_type rlt_delete", AnnRef & "rlt_pk=r1|rlt_dependant_first_name=Bob|rlt_dependant_last_name=Ray|rlt_dependant_dob=1990-03-04|rlt_dependant_gender_cs_def_code=M|rlt_dependant_urn_suffix=2|rlt_relation_type=Child"},
             {"mtd_employee", "emp_pk emp_name emp_badge", "emp_pk=e1|emp_name=Dana|emp_badge=7"},
+            {"exp_map_client_provider", "map_cl_cln_fk", "map_cl_cln_fk=c1"},
             {"mtd_missing", "x", "x=1"})))
         ' A client without race flags fails and ends exp_client; the clients before it stay.
         Assert.Equal({"c1", "c2"}, Values(data.Tables("exp_client"), "cln_pk"))
@@ -108,6 +109,8 @@ Public Class JobTests
         Assert.Equal({"c2"}, Values(data.Tables("exp_relations"), "rlt_dependant_cln_fk"))
         ' A field that the table lacks fails its row.
         Assert.Empty(data.Tables("mtd_employee").Rows)
+        ' A linked table that the export writes without identity columns is copied as it is.
+        Assert.Equal({"c1"}, Values(data.Tables("exp_map_client_provider"), "map_cl_cln_fk"))
     End Sub
 
     <Fact>
@@ -135,6 +138,7 @@ Public Class JobTests
         AddRow(data.Tables("exp_diagnosis"), "dgn_pk=d1|dgn_cln_fk=c1|dgn_icd10_code=B20|dgn_definition_name=HIV")
         AddRow(data.Tables("exp_diagnosis"), "dgn_pk=d2|dgn_cln_fk=c1|dgn_definition_name=Flu|dgn_definition_code=J11")
         AddRow(data.Tables("exp_insurance_assessment"), "ins_as_pk=i1|ins_as_cln_fk=c1|ins_as_ins_tp_private=True|ins_as_ins_tp_medicare=True|ins_as_primary_insurance_code=3")
+        AddRow(data.Tables("exp_insurance_assessment"), "ins_as_pk=i2|ins_as_cln_fk=c1|ins_as_ins_tp_private=True|ins_as_ins_tp_medicare=True|ins_as_primary_insurance_code=2")
         Dim mdb As String = Path.Combine(_dir, "rules.mdb")
         data.WriteXml(mdb, XmlWriteMode.WriteSchema)
 
@@ -144,8 +148,10 @@ Public Class JobTests
         Assert.Null(CsvInZip(output, "exp_test.csv"))
         Dim diagnoses As List(Of Dictionary(Of String, String)) = CsvInZip(output, "exp_diagnosis.csv")
         Assert.Equal({"ICD10CM", "B20", "", "Flu"}, {diagnoses(0)("dgn_cs_1"), diagnoses(0)("dgn_cs_1_def_code"), diagnoses(1)("dgn_cs_1"), diagnoses(1)("dgn_cs_1_def_code")})
-        Dim insurance As Dictionary(Of String, String) = Assert.Single(CsvInZip(output, "exp_insurance_assessment.csv"))
-        Assert.Equal({"1", "2", "3", ""}, Enumerable.Range(1, 4).Select(Function(i) insurance($"ins_as_cs_{i}_def_code")))
+        ' The primary code comes first, where the import reads it, whether or not it is a flag code.
+        Dim insurance As List(Of Dictionary(Of String, String)) = CsvInZip(output, "exp_insurance_assessment.csv")
+        Assert.Equal({"3", "1", "2", ""}, Enumerable.Range(1, 4).Select(Function(i) insurance(0)($"ins_as_cs_{i}_def_code")))
+        Assert.Equal({"2", "1", "", ""}, Enumerable.Range(1, 4).Select(Function(i) insurance(1)($"ins_as_cs_{i}_def_code")))
     End Sub
 
     ''' <summary>
