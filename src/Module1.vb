@@ -101,9 +101,9 @@ Module Module1
             Else
                 ' The mode is matched in lower case, so MDB2CSV and mdb2csv behave the same.
                 mode = args(0).ToLower
-                inputPath = CStr(args(1))
-                outputPath = CStr(args(2))
-                matchIDField = CStr(args(3))
+                inputPath = args(1)
+                outputPath = args(2)
+                matchIDField = args(3)
             End If
 
             writeMessage("inputPath: " & inputPath)
@@ -265,7 +265,7 @@ Module Module1
                         For Each k As String In clientValues.Keys
                             ' Empty CSV values are not assigned, so those fields keep the template
                             ' default or Null instead of receiving "".
-                            If clientValues(k).ToString <> "" Then
+                            If clientValues(k) <> "" Then
                                 lastFieldAttempted = k
                                 lastValueLength = clientValues(k)
                                 recordSets(tableName.ToUpper).Fields(k).Value = clientValues(k)
@@ -349,7 +349,7 @@ Module Module1
                                 ' Each key must be a field of the target table, because
                                 ' Fields(name) is read even when the value is not set. An unknown
                                 ' key fails the row.
-                                If translation.Vals(translation.Vals.Keys(i)).ToString <> "" Then
+                                If translation.Vals(translation.Vals.Keys(i)) <> "" Then
                                     currentField = translation.Vals.Keys(i)
                                     lastFieldAttempted = currentField
                                     lastVal = translation.Vals(translation.Vals.Keys(i))
@@ -1975,9 +1975,9 @@ Module Module1
         End Using
 
         Dim fileExists As Boolean = File.Exists(tempOutPath)
-        Dim fileSize As Integer = 0
+        Dim fileSize As Long = 0
         If fileExists Then
-            fileSize = Convert.ToInt32(New FileInfo(tempOutPath).Length)
+            fileSize = New FileInfo(tempOutPath).Length
         End If
 
         ' A file left with zero bytes is deleted, so empty tables produce no CSV at all. A table

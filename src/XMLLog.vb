@@ -248,7 +248,7 @@ Public Class XMLLog
                                 FileStream.Write("<event_type>" & EM.EventType.ToString & "</event_type>" & vbNewLine)
                                 FileStream.Write("<event_message>" & Security.SecurityElement.Escape(EM.Message) & "</event_message>" & vbNewLine)
                                 FileStream.Write("<event_time>" & EM.TimeStamp.ToString & "</event_time>" & vbNewLine)
-                                FileStream.Write("<event_token>" & Security.SecurityElement.Escape(EM.Token.ToString) & "</event_token>" & vbNewLine)
+                                FileStream.Write("<event_token>" & Security.SecurityElement.Escape(EM.Token) & "</event_token>" & vbNewLine)
                                 FileStream.Write("</event>" & vbNewLine)
                             Loop Until mMessageQueue.Count = 0
 
