@@ -258,16 +258,12 @@ Module Module1
                         recordSets(tableName.ToUpper) = mdbDB.OpenRecordset(tableName)
                     End If
 
-                    Dim lastFieldAttempted As String = ""
-                    Dim lastValueLength As String = ""
                     Try
                         recordSets(tableName.ToUpper).AddNew()
                         For Each k As String In clientValues.Keys
                             ' Empty CSV values are not assigned, so those fields keep the template
                             ' default or Null instead of receiving "".
                             If clientValues(k) <> "" Then
-                                lastFieldAttempted = k
-                                lastValueLength = clientValues(k)
                                 recordSets(tableName.ToUpper).Fields(k).Value = clientValues(k)
                             End If
                         Next
@@ -336,8 +332,6 @@ Module Module1
                         writeMessage("Processing record " & recCount)
                         Dim lastFieldAttempted As String = ""
                         Dim lastValueLength As Integer
-                        Dim currentField As String = ""
-                        Dim lastVal As String = ""
                         Try
                             recordSets(translation.TableName.ToUpper).AddNew()
                             For i = 0 To translation.Vals.Keys.Count - 1
@@ -350,10 +344,8 @@ Module Module1
                                 ' Fields(name) is read even when the value is not set. An unknown
                                 ' key fails the row.
                                 If translation.Vals(translation.Vals.Keys(i)) <> "" Then
-                                    currentField = translation.Vals.Keys(i)
-                                    lastFieldAttempted = currentField
-                                    lastVal = translation.Vals(translation.Vals.Keys(i))
-                                    lastValueLength = lastVal.Length
+                                    lastFieldAttempted = translation.Vals.Keys(i)
+                                    lastValueLength = translation.Vals(translation.Vals.Keys(i)).Length
                                     recordSets(translation.TableName.ToUpper).Fields(translation.Vals.Keys(i)).Value = translation.Vals(translation.Vals.Keys(i))
                                 End If
                             Next
@@ -1231,10 +1223,8 @@ Module Module1
     ''' True when at least one exp_client row has this cln_pk.
     ''' </summary>
     Public Function clientInMdb(ByVal clnPK As String, ByVal mdbConn As OleDbConnection) As Boolean
-        Dim sql As New StringBuilder("SELECT count(*) AS 'recordCount' FROM exp_client WHERE cln_pk = ?")
-
         Dim mdbCmd As OleDbCommand = mdbConn.CreateCommand()
-        mdbCmd.CommandText = sql.ToString
+        mdbCmd.CommandText = "SELECT count(*) AS 'recordCount' FROM exp_client WHERE cln_pk = ?"
         mdbCmd.Parameters.AddWithValue("@cln_pk", clnPK)
         Dim mdbReader As OleDbDataReader = mdbCmd.ExecuteReader()
         mdbReader.Read()

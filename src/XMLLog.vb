@@ -288,7 +288,6 @@ Public Class XMLLog
 
     Private Function PrepareDirectoryAndGetFileName() As String
         Dim fileName As String
-        Dim Today As DateTime = Date.Today
         ' There is no year in the name, and month and day are not zero-padded. For example, 7
         ' March gives PDIMdbToCsvConverter_events_3_7.txt.
         Dim FileName_subPart As String = "PDIMdbToCsvConverter_events_" & Date.Today.Month & "_" & Date.Today.Day & ".txt"
@@ -325,7 +324,6 @@ Public Class XMLLog
         Try
             'don't let this method produce errors on it's own....
 
-            Dim errCount As Integer = 0
             Dim file As String
             Dim files() As String = System.IO.Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory)
 
