@@ -1951,30 +1951,30 @@ Module Module1
     End Function
 
     ''' <summary>
-    ''' Writes one table to tempOutPath row by row. WriteCsvRow reopens the file for each row.
+    ''' Writes one table to csvOutputPath row by row. WriteCsvRow reopens the file for each row.
     ''' </summary>
-    Public Sub WriteCSVTable(ByVal mdbConn As OleDbConnection, ByVal tableName As String, ByVal tempOutPath As String, ByVal matchIDField As String)
+    Public Sub WriteCSVTable(ByVal mdbConn As OleDbConnection, ByVal tableName As String, ByVal csvOutputPath As String, ByVal matchIDField As String)
         Dim cmd As OleDbCommand = mdbConn.CreateCommand()
         ' Brackets allow table names that contain spaces or reserved words.
         cmd.CommandText = "SELECT * FROM [" & tableName & "]"
         Using rdr As OleDbDataReader = cmd.ExecuteReader
             While rdr.Read
-                WriteCsvRow(rdr, tableName, tempOutPath, mdbConn, matchIDField)
+                WriteCsvRow(rdr, tableName, csvOutputPath, mdbConn, matchIDField)
             End While
             rdr.Close()
         End Using
 
-        Dim fileExists As Boolean = File.Exists(tempOutPath)
+        Dim fileExists As Boolean = File.Exists(csvOutputPath)
         Dim fileSize As Long = 0
         If fileExists Then
-            fileSize = New FileInfo(tempOutPath).Length
+            fileSize = New FileInfo(csvOutputPath).Length
         End If
 
         ' A file left with zero bytes is deleted, so empty tables produce no CSV at all. A table
         ' with no rows never creates the file in the first place.
         If fileExists AndAlso fileSize = 0 Then
-            writeMessage("Deleting empty file: " & tempOutPath)
-            File.Delete(tempOutPath)
+            writeMessage("Deleting empty file: " & csvOutputPath)
+            File.Delete(csvOutputPath)
         End If
     End Sub
 
